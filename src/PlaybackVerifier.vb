@@ -113,7 +113,7 @@ Public Module PlaybackVerifier
                 lines.Add(logLine)
             End If
         Next
-        IO.File.WriteAllLines(IO.Path.Combine(verifyFolder, "pitch-probe.txt"), lines, Text.Encoding.UTF8)
+        IO.File.WriteAllLines(IO.Path.Combine(verifyFolder, "pitch-probe.txt"), lines, System.Text.Encoding.UTF8)
         For Each reportLine In lines
             Console.WriteLine(reportLine)
         Next
@@ -138,7 +138,7 @@ Public Module PlaybackVerifier
             ' A negative or oversized chunk size ends the walk, leaving dataStart at -1 unless
             ' data was already found.
             If size < 0 OrElse offset + 8 + size > bytes.Length + 8 Then Exit While
-            Dim id = Text.Encoding.ASCII.GetString(bytes, offset, 4)
+            Dim id = System.Text.Encoding.ASCII.GetString(bytes, offset, 4)
             If id = "fmt " AndAlso size >= 16 Then
                 ' Channel count sits 2 bytes into the fmt body and the sample rate 4 bytes in.
                 channels = BitConverter.ToInt16(bytes, offset + 10)
@@ -206,7 +206,7 @@ Public Module PlaybackVerifier
         Dim verifyFolder = IO.Path.Combine(FindRoot(), ".verify")
         IO.Directory.CreateDirectory(verifyFolder)
         Dim reportPath = IO.Path.Combine(verifyFolder, "playback-report.txt")
-        IO.File.WriteAllLines(reportPath, lines, Text.Encoding.UTF8)
+        IO.File.WriteAllLines(reportPath, lines, System.Text.Encoding.UTF8)
         For Each reportLine In lines
             Console.WriteLine(reportLine)
         Next
@@ -389,12 +389,12 @@ Public Module PlaybackVerifier
         Using stream As New IO.FileStream(path, IO.FileMode.Create, IO.FileAccess.Write)
             Using writer As New IO.BinaryWriter(stream)
                 Dim dataSize As Integer = frames * 2
-                writer.Write(Text.Encoding.ASCII.GetBytes("RIFF"))
+                writer.Write(System.Text.Encoding.ASCII.GetBytes("RIFF"))
                 ' The RIFF size is the file length minus 8: the 36 header bytes after it plus the
                 ' data.
                 writer.Write(36 + dataSize)
-                writer.Write(Text.Encoding.ASCII.GetBytes("WAVE"))
-                writer.Write(Text.Encoding.ASCII.GetBytes("fmt "))
+                writer.Write(System.Text.Encoding.ASCII.GetBytes("WAVE"))
+                writer.Write(System.Text.Encoding.ASCII.GetBytes("fmt "))
                 writer.Write(16)
                 writer.Write(CShort(1))
                 writer.Write(CShort(1))
@@ -403,7 +403,7 @@ Public Module PlaybackVerifier
                 writer.Write(sampleRate * 2)
                 writer.Write(CShort(2))
                 writer.Write(CShort(16))
-                writer.Write(Text.Encoding.ASCII.GetBytes("data"))
+                writer.Write(System.Text.Encoding.ASCII.GetBytes("data"))
                 writer.Write(dataSize)
                 For i = 0 To frames - 1
                     ' Amplitude 16000 stays below the Int16 limit of 32767, so CShort cannot
@@ -493,8 +493,8 @@ Public Module PlaybackVerifier
         WriteInt(videoFormat, 20, frameSize)
 
         Dim stream(55) As Byte
-        Text.Encoding.ASCII.GetBytes("vids").CopyTo(stream, 0)
-        Text.Encoding.ASCII.GetBytes("DIB ").CopyTo(stream, 4)
+        System.Text.Encoding.ASCII.GetBytes("vids").CopyTo(stream, 0)
+        System.Text.Encoding.ASCII.GetBytes("DIB ").CopyTo(stream, 4)
         WriteInt(stream, 20, 1)
         ' A rate of 10 over a scale of 1 gives 10 fps, matching the 100000 µs per frame set in
         ' avih.
@@ -519,7 +519,7 @@ Public Module PlaybackVerifier
         Dim headerList = ListChunk("hdrl", Combine(Chunk("avih", header), videoStream))
 
         Dim videoBody As New IO.MemoryStream()
-        videoBody.Write(Text.Encoding.ASCII.GetBytes("movi"), 0, 4)
+        videoBody.Write(System.Text.Encoding.ASCII.GetBytes("movi"), 0, 4)
         Dim index As New IO.MemoryStream()
         Dim indexWriter As New IO.BinaryWriter(index)
         ' Index offsets are absolute file positions of each 00db chunk header: 12 bytes for
@@ -530,7 +530,7 @@ Public Module PlaybackVerifier
             Dim position = offset + 8 + CInt(videoBody.Length)
             Dim frameChunk = Chunk("00db", frame)
             videoBody.Write(frameChunk, 0, frameChunk.Length)
-            indexWriter.Write(Text.Encoding.ASCII.GetBytes("00db"))
+            indexWriter.Write(System.Text.Encoding.ASCII.GetBytes("00db"))
             ' 16 is AVIIF_KEYFRAME; every uncompressed frame is a key frame.
             indexWriter.Write(16)
             indexWriter.Write(position)
@@ -539,9 +539,9 @@ Public Module PlaybackVerifier
 
         Dim movi = Chunk("LIST", videoBody.ToArray())
         Dim idx1 = Chunk("idx1", index.ToArray())
-        Dim riffBody = Combine(Text.Encoding.ASCII.GetBytes("AVI "), headerList, movi, idx1)
+        Dim riffBody = Combine(System.Text.Encoding.ASCII.GetBytes("AVI "), headerList, movi, idx1)
         ' The RIFF size counts the body only, not its own 8-byte header.
-        Dim file = Combine(Text.Encoding.ASCII.GetBytes("RIFF"), BitConverter.GetBytes(riffBody.Length), riffBody)
+        Dim file = Combine(System.Text.Encoding.ASCII.GetBytes("RIFF"), BitConverter.GetBytes(riffBody.Length), riffBody)
         IO.File.WriteAllBytes(path, file)
     End Sub
 
@@ -560,7 +560,7 @@ Public Module PlaybackVerifier
     Private Function Chunk(ByVal id As String, ByVal data As Byte()) As Byte()
         Dim stream As New IO.MemoryStream()
         Dim writer As New IO.BinaryWriter(stream)
-        writer.Write(Text.Encoding.ASCII.GetBytes(id))
+        writer.Write(System.Text.Encoding.ASCII.GetBytes(id))
         writer.Write(data.Length)
         writer.Write(data)
         ' The pad byte is written but not counted in the chunk size, as RIFF requires.
@@ -570,7 +570,7 @@ Public Module PlaybackVerifier
 
     Private Function ListChunk(ByVal kind As String, ByVal body As Byte()) As Byte()
         Dim stream As New IO.MemoryStream()
-        stream.Write(Text.Encoding.ASCII.GetBytes(kind), 0, 4)
+        stream.Write(System.Text.Encoding.ASCII.GetBytes(kind), 0, 4)
         stream.Write(body, 0, body.Length)
         Return Chunk("LIST", stream.ToArray())
     End Function
