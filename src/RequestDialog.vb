@@ -43,6 +43,9 @@ Public Class RequestDialog
         root.Controls.Add(_requester)
         root.Controls.Add(requesterCaption)
         root.Controls.Add(head)
+        ' Tab goes from the requester to the table.
+        _requester.TabIndex = 0
+        _table.TabIndex = 1
         Controls.Add(root)
         Controls.Add(buttons)
         AcceptButton = ok
