@@ -136,26 +136,35 @@ Friend Module TestHost
         Return result
     End Function
 
-    ''' <summary>Writes a 16-bit mono 44.1 kHz WAV of a 440 Hz tone.</summary>
+    ''' <summary>
+    ''' Answers a file dialog titled title with path, typed into its file name box, and presses
+    ''' its button (Open or Save).
+    ''' </summary>
+    Public Sub AnswerFile(title As String, path As String, button As String)
+        Answer(title, Sub(dialog)
+                          All(Of ComboBox)(dialog).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = path
+                          Click(dialog, button)
+                      End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Test media made by the program's own self-test writers in PlaybackVerifier: a 440 Hz WAV
+    ''' tone, a one-second colour AVI, or a CD+G of the given length.
+    ''' </summary>
     Public Sub WriteTone(path As String, seconds As Double)
-        Dim frames = CInt(44100 * seconds)
-        Using writer As New BinaryWriter(File.Create(path))
-            writer.Write(System.Text.Encoding.ASCII.GetBytes("RIFF"))
-            writer.Write(36 + frames * 2)
-            writer.Write(System.Text.Encoding.ASCII.GetBytes("WAVEfmt "))
-            writer.Write(16)
-            writer.Write(CShort(1))
-            writer.Write(CShort(1))
-            writer.Write(44100)
-            writer.Write(88200)
-            writer.Write(CShort(2))
-            writer.Write(CShort(16))
-            writer.Write(System.Text.Encoding.ASCII.GetBytes("data"))
-            writer.Write(frames * 2)
-            For i = 0 To frames - 1
-                writer.Write(CShort(Math.Sin(2 * Math.PI * 440 * i / 44100) * 12000))
-            Next
-        End Using
+        Writer("WriteSineWav", path, 440.0, seconds, 44100)
+    End Sub
+
+    Public Sub WriteVideo(path As String)
+        Writer("WriteColorAvi", path)
+    End Sub
+
+    Public Sub WriteCdg(path As String, seconds As Integer)
+        Writer("WriteCdg", path, seconds)
+    End Sub
+
+    Private Sub Writer(name As String, ParamArray args As Object())
+        GetType(PlaybackVerifier).GetMethod(name, BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, args)
     End Sub
 
 End Module
