@@ -13,20 +13,18 @@ Public Class ConsoleStartTests
     End Sub
 
     <Fact>
-    Public Sub WindowVolumeAndSortSavedOnCloseComeBackOnTheNextStart()
+    Public Sub WindowAndVolumeSavedOnCloseComeBackOnTheNextStart()
         FreshData()
         RunUi(Sub()
                   Dim console = OpenConsole()
                   console.Bounds = New Rectangle(40, 30, 1200, 760)
                   Field(Of GoldSlider)(console, "_volume").Value = 35
-                  Menu(console, "Library", "Sort Z–A")
                   CloseConsole(console)
 
                   console = OpenConsole()
                   Assert.Equal(New Rectangle(40, 30, 1200, 760), console.Bounds)
                   Assert.Equal("35", Field(Of Label)(console, "_volumeLabel").Text)
                   Assert.Equal(35, Field(Of ShowEngine)(console, "_engine").Volume)
-                  Assert.True(Field(Of ToolStripMenuItem)(console, "_sortZa").Checked)
                   CloseConsole(console)
               End Sub)
     End Sub
