@@ -10,24 +10,41 @@ Imports System.Threading
 ''' </summary>
 Friend Module TestHost
 
-    ''' <summary>Runs body on its own UI thread and throws what it threw.</summary>
+    ' Mono's WindowsFormsSynchronizationContext posts every callback to the thread that first
+    ' made one, so all the tests share one UI thread, as the program has.
+    Private ReadOnly work As New Collections.Concurrent.BlockingCollection(Of Action)()
+    Private uiThread As Thread
+
+    ''' <summary>Runs body on the UI thread and throws what it threw.</summary>
     Public Sub RunUi(body As Action)
+        SyncLock work
+            If uiThread Is Nothing Then
+                uiThread = New Thread(Sub()
+                                          For Each job In work.GetConsumingEnumerable()
+                                              job()
+                                          Next
+                                      End Sub) With {.IsBackground = True}
+                uiThread.SetApartmentState(ApartmentState.STA)
+                uiThread.Start()
+            End If
+        End SyncLock
         Dim failure As Exception = Nothing
-        Dim worker As New Thread(Sub()
-                                     SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-                                     Try
-                                         body()
-                                     Catch ex As Exception
-                                         failure = ex
-                                     Finally
-                                         For Each open In Application.OpenForms.Cast(Of Form)().ToList()
-                                             open.Dispose()
-                                         Next
-                                     End Try
-                                 End Sub)
-        worker.SetApartmentState(ApartmentState.STA)
-        worker.Start()
-        worker.Join()
+        Using finished As New ManualResetEventSlim()
+            work.Add(Sub()
+                         SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+                         Try
+                             body()
+                         Catch ex As Exception
+                             failure = ex
+                         Finally
+                             For Each open In Application.OpenForms.Cast(Of Form)().ToList()
+                                 open.Dispose()
+                             Next
+                             finished.Set()
+                         End Try
+                     End Sub)
+            finished.Wait()
+        End Using
         If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
     End Sub
 
