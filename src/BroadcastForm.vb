@@ -27,7 +27,7 @@ Public Class BroadcastForm
     Public Sub Place(target As Screen, console As Form)
         Bounds = target.Bounds
         _screenNote = target.DeviceName
-        If target.DeviceName = Screen.FromControl(console).DeviceName Then _screenNote &= " (the console's screen)"
+        If target.DeviceName = Screen.FromControl(console).DeviceName Then _screenNote &= " (console's screen)"
     End Sub
 
     ''' <summary>Closes the window; FormClosed tells the console it is off air.</summary>

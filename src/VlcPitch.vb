@@ -44,7 +44,7 @@ Friend Module VlcPitch
     End Sub
 
     ' The child list: the count sits at offset 4, the values start at offset 8 and take
-    ' 16 bytes each.
+    ' 8 bytes each.
     <DllImport("libvlccore.dll", CallingConvention:=CallingConvention.Cdecl)>
     Private Function vlc_list_children(ByVal obj As IntPtr) As IntPtr
     End Function
@@ -96,9 +96,9 @@ Friend Module VlcPitch
             Dim count As Integer = Marshal.ReadInt32(children, 4)
             Dim data As IntPtr = Marshal.ReadIntPtr(children, 8)
             For i As Integer = 0 To count - 1
-                ' Entry i sits at data + i * 16; for example, the third child is read at offset
-                ' 32.
-                Dim child As IntPtr = Marshal.ReadIntPtr(data, i * 16)
+                ' Entry i sits at data + i * 8; for example, the third child is read at offset
+                ' 16.
+                Dim child As IntPtr = Marshal.ReadIntPtr(data, i * 8)
                 InheritFilter(child, semitones)
                 PushToOutputs(child, semitones, depth + 1)
             Next
@@ -174,7 +174,7 @@ Friend Module VlcPitch
             Dim data As IntPtr = Marshal.ReadIntPtr(children, 8)
             Dim parts As New List(Of String)()
             For i As Integer = 0 To count - 1
-                Dim child As IntPtr = Marshal.ReadIntPtr(data, i * 16)
+                Dim child As IntPtr = Marshal.ReadIntPtr(data, i * 8)
                 Dim namePtr = vlc_object_get_name(child)
                 ' Objects without a name show as "?"; the name is copied to a managed string
                 ' before it is freed.
@@ -208,7 +208,7 @@ Friend Module VlcPitch
                 Dim aoutName As IntPtr = Marshal.StringToHGlobalAnsi("audio-filter")
                 Try
                     For i As Integer = 0 To count - 1
-                        Dim child As IntPtr = Marshal.ReadIntPtr(data, i * 16)
+                        Dim child As IntPtr = Marshal.ReadIntPtr(data, i * 8)
                         ' Only the player's direct children are checked, and the first with its
                         ' own audio-filter wins.
                         If var_Type(child, aoutName) = 0 Then Continue For

@@ -65,6 +65,23 @@ Public Class PlaybackTests
               End Sub)
     End Sub
 
+    <Fact>
+    Public Sub KeyChangeReachesTheAudioOutputOfASongThatIsPlaying()
+        FreshData()
+        Dim tone = Path.Combine(MediaFolder(), "tone.wav")
+        WriteTone(tone, 4)
+        RunUi(Sub()
+                  Using engine As New ShowEngine(New StageState())
+                      Assert.True(engine.TryPlay(tone, "Tone", "Verify").Ok)
+                      Assert.True(WaitUntil(5000, Function() engine.TimeMs > 300))
+                      ' Playing, the player has more than one native child: the input and the output.
+                      Dim player = Field(Of LibVLCSharp.Shared.MediaPlayer)(engine, "_player")
+                      Assert.True(VlcPitch.Apply(player, 3))
+                      Assert.Equal("aout:scaletempo_pitch", VlcPitch.ReadAudioFilter(player))
+                  End Using
+              End Sub)
+    End Sub
+
     <Theory>
     <InlineData("--verify-playback", "PASS WAV|PASS AVI|PASS CD+G|PASS UI")>
     <InlineData("--verify-pitch", "APPLY=True|AOUT_HZ=")>
