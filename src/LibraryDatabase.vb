@@ -87,7 +87,7 @@ Public Class LibraryDatabase
     Private Function Open() As SqliteConnection
         ' Each call opens its own connection and closes it when its Using block ends, so no
         ' connection outlives a call.
-        Dim conn As New SqliteConnection("Data Source=" & databasePath)
+        Dim conn As New SqliteConnection("Data Source=" & databasePath & ";Pooling=False")
         conn.Open()
         Return conn
     End Function
@@ -657,7 +657,7 @@ Public Class LibraryDatabase
         ' One consistent snapshot, even while the panel is writing.
         SyncLock _gate
             Using conn = Open()
-                Using target As New SqliteConnection("Data Source=" & destination)
+                Using target As New SqliteConnection("Data Source=" & destination & ";Pooling=False")
                     target.Open()
                     ' The SQLite online backup copies pages from the open live connection into the
                     ' target file. Holding the lock keeps other calls on this instance from

@@ -221,8 +221,16 @@ Public Class LibraryTests
         Dim backup = Path.Combine(MediaFolder(), "backup.db")
         RunUi(Sub()
                   Dim console = OpenConsole()
-                  Answer("Save song data", Sub(dialog) Click(dialog, "OK"))
-                  Menu(console, "Library", "Save song data")
+                  ' Saved twice in one run: the second copy replaces the first.
+                  For Each time In {1, 2}
+                      Dim said = ""
+                      Answer("Save song data", Sub(dialog)
+                                                   said = All(Of Label)(dialog).First().Text
+                                                   Click(dialog, "OK")
+                                               End Sub)
+                      Menu(console, "Library", "Save song data")
+                      Assert.StartsWith("Song data saved.", said)
+                  Next
                   Assert.Equal("Song data saved to " & AppPaths.SongDataFile(), Status(console))
 
                   Answer("Clean the song library", Sub(dialog) Click(dialog, "Yes"))
@@ -236,9 +244,13 @@ Public Class LibraryTests
                   Assert.Equal("Loaded 2 songs from the saved copy. Files on disk were not changed.", Status(console))
                   Assert.Equal({"0", "1"}, Column(console, 3))
 
-                  AnswerFile("Backup the song database", backup, "Save")
-                  Menu(console, "File", "Backup database...")
-                  Assert.Equal("Database backed up.", Status(console))
+                  For Each time In {1, 2}
+                      AnswerFile("Backup the song database", backup, "Save")
+                      ' Mono's file dialog asks, under its button's name, before it overwrites.
+                      If time = 2 Then Answer("Save", Sub(box) Click(box, "OK"))
+                      Menu(console, "File", "Backup database...")
+                      Assert.Equal("Database backed up.", Status(console))
+                  Next
                   CloseConsole(console)
               End Sub)
         Assert.Equal(2, New LibraryDatabase(backup).LoadSongs().Count)
