@@ -136,7 +136,12 @@ Public Class ScanDialog
                      Catch ex As Exception
                          failure = ex
                      End Try
-                     BeginInvoke(Sub() Finish(result, failure))
+                     Try
+                         BeginInvoke(Sub() Finish(result, failure))
+                     Catch ex As InvalidOperationException
+                         ' The dialog was closed and disposed first; a failure is still logged.
+                         If failure IsNot Nothing Then AppLog.Write("Scan failed: " & failure.ToString())
+                     End Try
                  End Sub)
     End Sub
 
@@ -178,8 +183,11 @@ Public Class ScanDialog
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
         ' This only requests cancellation and doesn't wait. The worker's result is posted to
-        ' the form after it has closed.
-        If _busy AndAlso _cts IsNot Nothing Then _cts.Cancel()
+        ' the form after it has closed, too late for Run, so the scan counts as a change now.
+        If _busy AndAlso _cts IsNot Nothing Then
+            _cts.Cancel()
+            _changed = True
+        End If
         MyBase.OnFormClosing(e)
     End Sub
 

@@ -39,8 +39,15 @@ Public Class LibraryScanner
 
             ' 1. Enumerate — gather the playable files under this folder.
             Dim files As New List(Of String)()
+            ' Folders that could not be listed; their songs are kept, not pruned.
+            Dim unreadable As New List(Of String)()
             Report(progress, "Listing files", 0, 0, folder)
-            CollectFiles(folder, files, cancel)
+            CollectFiles(folder, files, unreadable, cancel)
+            ' Canceled while listing: the list is incomplete, so nothing is read or pruned.
+            If cancel.IsCancellationRequested Then
+                result.Canceled = True
+                Return result
+            End If
 
             Dim seen As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
             Dim total As Integer = files.Count
@@ -93,7 +100,8 @@ Public Class LibraryScanner
             ' Stale keys are gathered first because the dictionary cannot be changed while it
             ' is enumerated.
             For Each entry As KeyValuePair(Of String, Song) In existing
-                If MediaFiles.IsUnderFolder(entry.Key, folder) AndAlso Not seen.Contains(entry.Key) Then
+                If MediaFiles.IsUnderFolder(entry.Key, folder) AndAlso Not seen.Contains(entry.Key) AndAlso
+                   Not unreadable.Exists(Function(u) MediaFiles.IsUnderFolder(entry.Key, u)) Then
                     stale.Add(entry.Key)
                 End If
             Next
@@ -112,15 +120,17 @@ Public Class LibraryScanner
     ''' <summary>
     ''' Recursively collects supported files, skipping hidden and system files and hidden or
     ''' reparse-point (symlink/junction) folders so a scan can never wander outside the library.
+    ''' A folder that cannot be listed is added to unreadable.
     ''' </summary>
     Private Shared Sub CollectFiles(folder As String, files As List(Of String),
-                                    cancel As CancellationToken)
+                                    unreadable As List(Of String), cancel As CancellationToken)
         Dim entries As String()
         Try
             ' Only this folder's own files; subfolders are walked below so each one can be
             ' filtered first.
             entries = Directory.GetFiles(folder)
         Catch
+            unreadable.Add(folder)
             Return ' unreadable folder — skip it, keep scanning the rest
         End Try
 
@@ -142,6 +152,7 @@ Public Class LibraryScanner
         Try
             subfolders = Directory.GetDirectories(folder)
         Catch
+            unreadable.Add(folder)
             Return ' nothing below this folder is reachable — files already collected stand
         End Try
 
@@ -155,7 +166,7 @@ Public Class LibraryScanner
             Catch
                 Continue For
             End Try
-            CollectFiles(subfolder, files, cancel)
+            CollectFiles(subfolder, files, unreadable, cancel)
         Next
     End Sub
 

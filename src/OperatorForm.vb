@@ -883,10 +883,10 @@ Public Class OperatorForm
         If _engine Is Nothing Then Return
         Dim current = FindStatus("Playing")
         Dim nextEntry = NextQueued(current)
-        MarkPlayed(current)
         If nextEntry Is Nothing Then
             ' With nothing after the current song, the engine is stopped here. StartEntry
-            ' would otherwise have replaced the song.
+            ' would otherwise have replaced the song, and marked it played.
+            MarkPlayed(current)
             _engine.StopToIdle()
             ShowNow(Nothing)
             RefreshQueue()

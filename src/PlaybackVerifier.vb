@@ -306,7 +306,7 @@ Public Module PlaybackVerifier
     ''' </summary>
     Private Function ProbeContainer(ByVal engine As ShowEngine, ByVal lines As List(Of String), ByVal folder As String, ByVal source As String, ByVal name As String, ByVal video As Boolean, ByVal chain As String) As Boolean
         Dim ready As Boolean
-        Dim extension = chain.Substring(chain.LastIndexOf("."c) + 1)
+        Dim extension = chain.Substring(chain.LastIndexOf("."c) + 1).TrimEnd("}"c)
         Dim path = IO.Path.Combine(folder, "probe." & extension)
         If IO.File.Exists(path) Then IO.File.Delete(path)
 
@@ -320,12 +320,13 @@ Public Module PlaybackVerifier
         Environment.CurrentDirectory = folder
         Try
             Try
-                Dim output As String = "--sout=#" & chain
+                Dim output As String = ":sout=#" & chain
                 ' Audio-only probes add --no-video so no video output is opened.
-                Dim arguments = If(video, New String() {output}, New String() {"--no-video", output})
+                Dim arguments = If(video, New String() {}, New String() {"--no-video"})
                 Using vlc As New LibVLC(arguments)
                     Using encoder As New MediaPlayer(vlc)
                         Using media As New Media(vlc, source, FromType.FromPath)
+                            media.AddOption(output)
                             encoder.Play(media)
                             ' Encoding stops after 400 ms of input or 1500 bytes of output,
                             ' whichever comes first; either is enough for a playable file.

@@ -343,6 +343,7 @@ Public Class ShowEngine
             If pitchFilterReady AndAlso Not VlcPitch.Apply(_player, _semitones) Then
                 _pitchBroken = True
                 _semitones = 0
+                RaiseEvent PitchChanged(Me, EventArgs.Empty)
             End If
 
             ' Show the title and artist until the video starts.

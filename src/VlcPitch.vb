@@ -57,7 +57,7 @@ Friend Module VlcPitch
     Private Sub vlc_list_release(ByVal list As IntPtr)
     End Sub
 
-    ' Releases the object names the engine allocates.
+    ' Releases the object names and the strings the engine allocates.
     <DllImport("msvcrt.dll", CallingConvention:=CallingConvention.Cdecl)>
     Private Sub free(ByVal block As IntPtr)
     End Sub
@@ -234,7 +234,10 @@ Friend Module VlcPitch
         Try
             ' A failed read and an unset string both give an empty string.
             If var_GetChecked(obj, namePtr, VarString, value) <> 0 OrElse value.Text = IntPtr.Zero Then Return ""
-            Return Marshal.PtrToStringAnsi(value.Text)
+            ' The engine hands back its own copy of the string, which is freed once read.
+            Dim text As String = Marshal.PtrToStringAnsi(value.Text)
+            free(value.Text)
+            Return text
         Finally
             Marshal.FreeHGlobal(namePtr)
         End Try

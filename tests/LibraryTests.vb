@@ -81,7 +81,7 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
-    Public Sub ACanceledScanStopsBeforeIndexingAnything()
+    Public Sub ACanceledScanStopsBeforeIndexingAnythingAndAFolderItCannotListLosesNoSongs()
         FreshData()
         Dim folder = MediaFolder()
         WriteTone(Path.Combine(folder, "ABBA - Waterloo.wav"), 1)
@@ -89,6 +89,19 @@ Public Class LibraryTests
             Dim result = New LibraryScanner(db).Scan({folder}, Nothing, New CancellationToken(True))
             Assert.True(result.Canceled)
             Assert.Empty(db.LoadSongs())
+
+            Assert.Equal(1, New LibraryScanner(db).Scan({folder}, Nothing, CancellationToken.None).Updated)
+            ' Canceled while the files are listed.
+            Using cancel As New CancellationTokenSource()
+                result = New LibraryScanner(db).Scan({folder}, Sub(p) cancel.Cancel(), cancel.Token)
+            End Using
+            Assert.True(result.Canceled)
+            Assert.Single(db.LoadSongs())
+            ' The folder is gone while it is listed, as an unplugged drive would be, and comes back.
+            result = New LibraryScanner(db).Scan({folder}, Sub(p) Directory.Move(folder, folder & ".away"), CancellationToken.None)
+            Directory.Move(folder & ".away", folder)
+            Assert.Equal(0, result.Removed)
+            Assert.Single(db.LoadSongs())
         End Using
     End Sub
 

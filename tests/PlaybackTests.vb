@@ -83,7 +83,7 @@ Public Class PlaybackTests
     End Sub
 
     <Theory>
-    <InlineData("--verify-playback", "PASS WAV|PASS AVI|PASS CD+G|PASS UI")>
+    <InlineData("--verify-playback", "PASS WAV|PASS AVI|PASS CD+G|PASS MP3|PASS MP4|PASS UI")>
     <InlineData("--verify-pitch", "APPLY=True|AOUT_HZ=")>
     Public Sub VerifyModesExitZeroWithTheirReport(mode As String, expected As String)
         Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SelroRia.exe") & """ " & mode) With {

@@ -92,6 +92,14 @@ Public Class QueueTests
                   Assert.False(Field(Of ShowEngine)(console, "_engine").IsActive)
                   Assert.Equal({"Waterloo", "Bohemian Rhapsody"}, titles())
 
+                  ' Next to a song whose file is gone leaves the current song playing, not sung.
+                  File.Delete(New LibraryDatabase(AppPaths.DatabaseFile()).LoadQueue()(1).FilePath)
+                  queue.Items(0).Selected = True
+                  Click(card, "Play")
+                  Click(console, "Next")
+                  Assert.Equal("That file is not on this PC.", Status(console))
+                  Assert.Equal("Playing", New LibraryDatabase(AppPaths.DatabaseFile()).LoadQueue()(0).Status)
+
                   Answer("Clear queue", Sub(dialog) Click(dialog, "Yes"))
                   Click(card, "Clear")
                   Assert.Equal("Queue cleared.", Status(console))
