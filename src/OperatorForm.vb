@@ -133,9 +133,9 @@ Public Class OperatorForm
             ' A song never becomes "now playing" by itself. If the app last closed in
             ' the middle of one, that song did not carry on playing; drop it back to
             ' the queue so Play picks it up again.
-            Dim leftPlaying = FindStatus("Playing")
+            Dim leftPlaying = FindStatus(QueueStatus.Playing)
             If leftPlaying IsNot Nothing Then
-                leftPlaying.Status = "Queued"
+                leftPlaying.Status = QueueStatus.Queued
                 _db.UpdateQueueStatus(leftPlaying.Id, leftPlaying.Status)
             End If
             RefreshQueue()
@@ -688,7 +688,7 @@ Public Class OperatorForm
             If existing.SortOrder >= lastOrder Then lastOrder = existing.SortOrder + 10
         Next
         entry.SortOrder = lastOrder
-        entry.Status = "Queued"
+        entry.Status = QueueStatus.Queued
         ' The id comes from the database before the entry joins the list. SelectQueue, and any
         ' later StartEntry on this entry, find it by that id.
         entry.Id = _db.AddQueue(entry)
@@ -743,14 +743,14 @@ Public Class OperatorForm
         End If
 
         ' An operator starting another song ends the current one.
-        Dim current = FindStatus("Playing")
+        Dim current = FindStatus(QueueStatus.Playing)
         ' Restarting the entry that is already playing does not mark it played, so it gets no
         ' second history row.
         If current IsNot Nothing AndAlso current.Id <> entry.Id Then MarkPlayed(current)
 
         ' The status is stored as Playing before the engine is asked to play. A failed start
         ' sets it back to Queued, both in memory and in the database.
-        entry.Status = "Playing"
+        entry.Status = QueueStatus.Playing
         _db.UpdateQueueStatus(entry.Id, entry.Status)
         ' Each song starts in its original key, whatever the previous song was shifted to.
         _engine.ResetPitch()
@@ -759,7 +759,7 @@ Public Class OperatorForm
         ' TryPlay either reports playing, or says why it could not.
         Dim result = _engine.TryPlay(entry.FilePath, entry.Title, entry.Artist, -1L)
         If Not result.Ok Then
-            entry.Status = "Queued"
+            entry.Status = QueueStatus.Queued
             _db.UpdateQueueStatus(entry.Id, entry.Status)
             RefreshQueue()
             ShowNow(Nothing)
@@ -782,8 +782,8 @@ Public Class OperatorForm
     ''' </summary>
     Private Shared Function StatusText(status As String) As String
         Select Case status
-            Case "Playing" : Return "Now"
-            Case "Played" : Return "Played"
+            Case QueueStatus.Playing : Return "Now"
+            Case QueueStatus.Played : Return "Played"
             Case Else : Return "Queued"
         End Select
     End Function
@@ -820,8 +820,8 @@ Public Class OperatorForm
     Private Sub MarkPlayed(entry As QueueEntry)
         ' Only an entry that is Playing becomes Played. Passing Nothing or a queued entry does
         ' nothing, so each song is written to history at most once.
-        If entry Is Nothing OrElse entry.Status <> "Playing" Then Return
-        entry.Status = "Played"
+        If entry Is Nothing OrElse entry.Status <> QueueStatus.Playing Then Return
+        entry.Status = QueueStatus.Played
         _db.UpdateQueueStatus(entry.Id, entry.Status)
         _db.AddHistory(entry)
     End Sub
@@ -837,7 +837,7 @@ Public Class OperatorForm
     Private Function NextQueued(after As QueueEntry) As QueueEntry
         Dim candidate As QueueEntry = Nothing
         For Each entry In _queue
-            If entry.Status <> "Queued" Then Continue For
+            If entry.Status <> QueueStatus.Queued Then Continue For
             ' Entries ordered at or before `after` are skipped even if still Queued. A song
             ' moved above the current one is not picked by Next or by the natural end. With
             ' Nothing, the lowest queued order wins.
@@ -857,7 +857,7 @@ Public Class OperatorForm
             SetStatus("Playing")
         ElseIf Not _engine.IsActive Then
             Dim selected = SelectedQueue()
-            If selected IsNot Nothing AndAlso selected.Status <> "Played" Then
+            If selected IsNot Nothing AndAlso selected.Status <> QueueStatus.Played Then
                 StartEntry(selected)
             Else
                 Dim nextEntry = NextQueued(Nothing)
@@ -872,7 +872,7 @@ Public Class OperatorForm
 
     Private Sub StopShow(sender As Object, e As EventArgs)
         If _engine Is Nothing Then Return
-        MarkPlayed(FindStatus("Playing"))
+        MarkPlayed(FindStatus(QueueStatus.Playing))
         _engine.StopToIdle()
         ShowNow(Nothing)
         RefreshQueue()
@@ -881,7 +881,7 @@ Public Class OperatorForm
 
     Private Sub PlayNext(sender As Object, e As EventArgs)
         If _engine Is Nothing Then Return
-        Dim current = FindStatus("Playing")
+        Dim current = FindStatus(QueueStatus.Playing)
         Dim nextEntry = NextQueued(current)
         If nextEntry Is Nothing Then
             ' With nothing after the current song, the engine is stopped here. StartEntry
@@ -901,7 +901,7 @@ Public Class OperatorForm
     ''' queued entry, or the card goes back to "Nothing playing".
     ''' </summary>
     Private Sub OnNaturalEnd(sender As Object, e As EventArgs)
-        Dim current = FindStatus("Playing")
+        Dim current = FindStatus(QueueStatus.Playing)
         MarkPlayed(current)
         Dim nextEntry = NextQueued(current)
         If nextEntry Is Nothing Then
@@ -954,7 +954,7 @@ Public Class OperatorForm
         If entry Is Nothing Then Return
         ' Removing the song that is playing records it as played and stops the engine before
         ' the row goes.
-        If entry.Status = "Playing" Then
+        If entry.Status = QueueStatus.Playing Then
             MarkPlayed(entry)
             If _engine IsNot Nothing Then _engine.StopToIdle()
             ShowNow(Nothing)
@@ -1109,7 +1109,7 @@ Public Class OperatorForm
     ' If the song being removed is playing, stop it.
     Private Sub StopIfThisSong(song As Song)
         If song Is Nothing OrElse _engine Is Nothing Then Return
-        Dim current = FindStatus("Playing")
+        Dim current = FindStatus(QueueStatus.Playing)
         ' AndAlso binds tighter than OrElse. The first part needs a queue entry marked Playing
         ' that matches by path or song id. The last SamePath stops the show whenever the
         ' engine's own current file is this song, even with no Playing entry, e.g. after a
