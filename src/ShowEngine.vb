@@ -82,7 +82,7 @@ Public Class ShowEngine
     ''' <summary>
     ''' The StageState passed to the constructor, never Nothing.
     ''' </summary>
-    Private ReadOnly stageState As StageState
+    Private ReadOnly _stage As StageState
     Private ReadOnly _ui As SynchronizationContext
 
     ''' <summary>One natural finish from the current song. Raised once, back on the window thread.</summary>
@@ -96,7 +96,7 @@ Public Class ShowEngine
         ' Post hops back through the window thread's SynchronizationContext, so the engine must be
         ' built on that thread.
         If stage Is Nothing Then Throw New ArgumentNullException("stage")
-        stageState = stage
+        _stage = stage
         ' The window thread we will hop back to.
         _ui = SynchronizationContext.Current
         If _ui Is Nothing Then
@@ -177,7 +177,7 @@ Public Class ShowEngine
     ''' <summary>The stage this engine paints.</summary>
     Public ReadOnly Property Stage As StageState
         Get
-            Return stageState
+            Return _stage
         End Get
     End Property
 
@@ -347,7 +347,7 @@ Public Class ShowEngine
             End If
 
             ' Show the title and artist until the video starts.
-            stageState.ShowTitle(_title, _artist)
+            _stage.ShowTitle(_title, _artist)
 
             Dim media As New Media(_lib, plan.MasterPath)
             Try
@@ -368,7 +368,7 @@ Public Class ShowEngine
                 If Not started Then
                     result.Warning = "LibVLC could not start that file."
                     ' With no playback the stage leaves the title card for the wordmark.
-                    stageState.ShowWordmark()
+                    _stage.ShowWordmark()
                     Return result
                 End If
             Finally
@@ -382,7 +382,7 @@ Public Class ShowEngine
         Catch ex As Exception
             AppLog.Write("Play failed: " & ex.ToString())
             result.Warning = ex.Message
-            stageState.ShowWordmark()
+            _stage.ShowWordmark()
             Return result
         End Try
     End Function
@@ -416,7 +416,7 @@ Public Class ShowEngine
         _path = Nothing
         sawVideo = False
         Interlocked.Exchange(_pendingSeek, -1)
-        stageState.ShowWordmark()
+        _stage.ShowWordmark()
     End Sub
 
     Private Sub SafeStop()
@@ -459,7 +459,7 @@ Public Class ShowEngine
         ' LibVLC raises this on its own thread; the work is posted to the window thread.
         If Not TakeEnd() Then Return
         Post(Sub()
-                 stageState.ShowWordmark()
+                 _stage.ShowWordmark()
                  RaiseEvent NaturalEnd(Me, EventArgs.Empty)
              End Sub)
     End Sub
@@ -469,7 +469,7 @@ Public Class ShowEngine
         DisarmEnd()
         AppLog.Write("LibVLC reported a playback error for " & _path)
         Post(Sub()
-                 stageState.ShowWordmark()
+                 _stage.ShowWordmark()
                  RaiseEvent Failed(Me, EventArgs.Empty)
              End Sub)
     End Sub
@@ -581,7 +581,7 @@ Public Class ShowEngine
             ' Checked under the lock because cleanup or a format change may free the buffer at the
             ' same time.
             If _aligned = IntPtr.Zero OrElse _width <= 0 OrElse _height <= 0 Then Return
-            stageState.PublishVideoFrame(_width, _height, _stride, _aligned)
+            _stage.PublishVideoFrame(_width, _height, _stride, _aligned)
         End SyncLock
         ' Set only after a frame has been handed to the stage.
         sawVideo = True
@@ -601,7 +601,7 @@ Public Class ShowEngine
                  ' Cleared before painting, so a frame that arrives during the paint queues a
                  ' fresh request rather than being missed.
                  Interlocked.Exchange(_paintPosted, 0)
-                 stageState.Notify()
+                 _stage.Notify()
              End Sub)
     End Sub
 
