@@ -107,7 +107,7 @@ Public Class GoldSlider
         End Using
     End Sub
 
-    Protected Overrides Sub OnMouseDown(e As System.Windows.Forms.MouseEventArgs)
+    Protected Overrides Sub OnMouseDown(e As MouseEventArgs)
         MyBase.OnMouseDown(e)
         If e.Button <> MouseButtons.Left Then Exit Sub
         _drag = True
@@ -116,12 +116,12 @@ Public Class GoldSlider
         ApplyMouse(e.X)
     End Sub
 
-    Protected Overrides Sub OnMouseMove(e As System.Windows.Forms.MouseEventArgs)
+    Protected Overrides Sub OnMouseMove(e As MouseEventArgs)
         MyBase.OnMouseMove(e)
         If _drag Then ApplyMouse(e.X)
     End Sub
 
-    Protected Overrides Sub OnMouseUp(e As System.Windows.Forms.MouseEventArgs)
+    Protected Overrides Sub OnMouseUp(e As MouseEventArgs)
         MyBase.OnMouseUp(e)
         If Not _drag Then Exit Sub
         _drag = False

@@ -793,7 +793,6 @@ Public Class OperatorForm
     Private Sub NoteLibraryPlay(entry As QueueEntry)
         If _db Is Nothing OrElse entry Is Nothing Then Return
 
-        Dim songId As Long
         ' Entries opened from disk may carry no song id. The library row is looked up by path,
         ' and the id is kept on the entry so later plays skip the lookup.
         If Not entry.SongId.HasValue Then
@@ -801,7 +800,7 @@ Public Class OperatorForm
             If fallback Is Nothing Then Return
             entry.SongId = fallback.Id
         End If
-        songId = entry.SongId.Value
+        Dim songId = entry.SongId.Value
 
         Dim newCount = _db.IncrementPlayCount(songId)
         ' A negative count leaves the library rows untouched.
@@ -1286,9 +1285,9 @@ Public Class OperatorForm
         ' The slider holds an Integer and the engine's times are Long. The length is clamped
         ' to 0 through Integer.MaxValue, and the position to 0 through that length. A length
         ' of -1 gives a 0-wide bar instead of a negative maximum.
-        Dim slot = CInt(Math.Min(CLng(Integer.MaxValue), Math.Max(0L, length)))
+        Dim slot = CInt(Math.Min(Integer.MaxValue, Math.Max(0L, length)))
         _seek.Maximum = slot
-        _seek.SetValueSilent(CInt(Math.Min(CLng(slot), Math.Max(0L, now))))
+        _seek.SetValueSilent(CInt(Math.Min(slot, Math.Max(0L, now))))
         _timeLabel.Text = Theme.FormatClock(now) & " / " & Theme.FormatClock(length)
     End Sub
 

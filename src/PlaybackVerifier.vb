@@ -62,7 +62,7 @@ Public Module PlaybackVerifier
                                player.State <> VLCState.Error AndAlso
                                player.State <> VLCState.Stopped AndAlso
                                Environment.TickCount - started < 5000
-                    player.[Stop]()
+                    player.Stop()
                 End Using
             End Using
             vlc.CloseLogFile()
@@ -85,7 +85,7 @@ Public Module PlaybackVerifier
                         Do
                             System.Threading.Thread.Sleep(40)
                         Loop While (Not IO.File.Exists(soutWav) OrElse New IO.FileInfo(soutWav).Length <= 20000) AndAlso Environment.TickCount - started < 6000
-                        player.[Stop]()
+                        player.Stop()
                     End Using
                 End Using
             End Using
@@ -215,7 +215,6 @@ Public Module PlaybackVerifier
     End Function
 
     Private Function Execute(ByVal lines As List(Of String)) As Integer
-        Dim exitCode As Integer = 0
         Dim verifyFolder = IO.Path.Combine(FindRoot(), ".verify")
         IO.Directory.CreateDirectory(verifyFolder)
         ' The engine is disposed in Finally before the UI check, so the operator window is tested
@@ -291,8 +290,7 @@ Public Module PlaybackVerifier
             lines.Add("FAIL UI " & ex.Message)
             failed = True
         End Try
-        exitCode = If(failed, 1, 0)
-        Return exitCode
+        Return If(failed, 1, 0)
     End Function
 
     Private Function Result(ByVal name As String, ByVal ok As Boolean, ByVal detail As String) As String
@@ -305,7 +303,6 @@ Public Module PlaybackVerifier
     ''' to play fails the run.
     ''' </summary>
     Private Function ProbeContainer(ByVal engine As ShowEngine, ByVal lines As List(Of String), ByVal folder As String, ByVal source As String, ByVal name As String, ByVal video As Boolean, ByVal chain As String) As Boolean
-        Dim ready As Boolean
         Dim extension = chain.Substring(chain.LastIndexOf("."c) + 1).TrimEnd("}"c)
         Dim path = IO.Path.Combine(folder, "probe." & extension)
         If IO.File.Exists(path) Then IO.File.Delete(path)
@@ -331,7 +328,7 @@ Public Module PlaybackVerifier
                             ' Encoding stops after 400 ms of input or 1500 bytes of output,
                             ' whichever comes first; either is enough for a playable file.
                             WaitUntil(8000, Function() encoder.Time > 400 OrElse (IO.File.Exists(path) AndAlso New IO.FileInfo(path).Length > 1500))
-                            encoder.[Stop]()
+                            encoder.Stop()
                         End Using
                     End Using
                 End Using
@@ -351,7 +348,7 @@ Public Module PlaybackVerifier
         Dim beforeFrames = engine.VideoFrameCount
         Dim outcome = engine.TryPlay(path, name, "Verify", -1)
         ' Audio passes once the clock reaches 150 ms; video also passes on any new frame.
-        ready = WaitUntil(5000, Function() engine.TimeMs > 150 OrElse (video AndAlso engine.VideoFrameCount > beforeFrames))
+        Dim ready = WaitUntil(5000, Function() engine.TimeMs > 150 OrElse (video AndAlso engine.VideoFrameCount > beforeFrames))
         Dim ok = outcome.Ok AndAlso ready
         lines.Add(Result(name, ok, "bytes=" & New IO.FileInfo(path).Length.ToString() & " time=" & engine.TimeMs.ToString() & " frames=" & (engine.VideoFrameCount - beforeFrames).ToString() & " " & outcome.Warning))
         engine.StopToIdle()

@@ -541,7 +541,7 @@ Public Class ShowEngine
                 _rawBuffer = Marshal.AllocHGlobal(bufferSize + 64)
                 ' For example, an address of 1000 becomes (1000 + 31) with the low five bits
                 ' cleared, which is 1024.
-                Dim start As Long = (_rawBuffer.ToInt64() + 31L) And Not CLng(31)
+                Dim start As Long = (_rawBuffer.ToInt64() + 31L) And Not 31L
                 _aligned = New IntPtr(start)
                 _width = CInt(width)
                 _height = CInt(height)

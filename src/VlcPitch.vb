@@ -20,7 +20,7 @@ Friend Module VlcPitch
         ''' field is set.
         ''' </summary>
         <FieldOffset(0)> Public Text As IntPtr
-        <FieldOffset(0)> Public [Number] As Single
+        <FieldOffset(0)> Public Number As Single
     End Structure
 
     <DllImport("libvlccore.dll", CallingConvention:=CallingConvention.Cdecl)>
@@ -35,7 +35,7 @@ Friend Module VlcPitch
     Private Function var_GetChecked(ByVal obj As IntPtr, ByVal name As IntPtr, ByVal expectedType As Integer, ByRef value As VlcValue) As Integer
     End Function
 
-    <DllImport("libvlccore.dll", EntryPoint:="var_Type", CallingConvention:=CallingConvention.Cdecl)>
+    <DllImport("libvlccore.dll", CallingConvention:=CallingConvention.Cdecl)>
     Private Function var_Type(ByVal obj As IntPtr, ByVal name As IntPtr) As Integer
     End Function
 
@@ -246,7 +246,7 @@ Friend Module VlcPitch
     ' LibVLCSharp keeps the native pointer in a NativeReference property; find it by
     ' reflection up the type hierarchy.
     Private Function NativeOf(ByVal player As MediaPlayer) As IntPtr
-        Dim t As Type = player.[GetType]()
+        Dim t As Type = player.GetType()
         While t IsNot Nothing
             ' DeclaredOnly plus the BaseType loop finds a non-public property declared on any base
             ' class, which a single GetProperty call on the derived type would miss.
